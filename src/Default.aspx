@@ -1,0 +1,2 @@
+<%@ Page %>
+Home page, no SSL needed.

@@ -1,0 +1,2 @@
+<%@ Page %>
+Account page, secure by its path.

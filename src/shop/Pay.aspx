@@ -1,0 +1,2 @@
+<%@ Page %>
+Pay page, secure by its file name.
