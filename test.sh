@@ -3,7 +3,6 @@
 # against them and stops all it started.
 set -e
 cd "$(dirname "$0")"
-dotnet build src -v q -nologo
 COPY=$(mktemp -d)
 stop() {
   kill $(jobs -p) 2>/dev/null || true
@@ -12,12 +11,12 @@ stop() {
   dotnet build-server shutdown >/dev/null 2>&1 || true
 }
 trap stop EXIT
-cp -r src/. "$COPY"
-sed -i 's/"TestWithoutSSL" value="N"/"TestWithoutSSL" value="Y"/' "$COPY/web.config"
 serve() {
   "$@" &
   for i in $(seq 60); do curl -skf -o /dev/null "$URL" && return; sleep 1; done
 }
 URL=http://127.0.0.1/Default.aspx serve ./start.sh
+cp -r src/. "$COPY"
+sed -i 's/"TestWithoutSSL" value="N"/"TestWithoutSSL" value="Y"/' "$COPY/web.config"
 URL=https://127.0.0.1:8443/Default.aspx SITE="$COPY" HTTP_PORT=8080 HTTPS_PORT=8443 serve ./start.sh
 dotnet test tests
