@@ -59,12 +59,10 @@ Public Class SSLSwitcher
                 objSb.Append("<html><body><form name='Redirect' method='post' action='")
 
                 If blnRequiresSecure And Not objContext.Request.IsSecureConnection Then
-                    ' The whole URL is lower-cased here, so the target path and query arrive in
-                    ' lower case.
-                    objSb.Append(HttpUtility.HtmlEncode(objContext.Request.Url.ToString.ToLower.Replace("http:", "https:")))
+                    objSb.Append(HttpUtility.HtmlEncode("https" & UriUtils.GetUrlExcludingScheme(objContext.Request.Url)))
                 End If
                 If Not blnRequiresSecure And objContext.Request.IsSecureConnection Then
-                    objSb.Append(HttpUtility.HtmlEncode(objContext.Request.Url.ToString.ToLower.Replace("https:", "http:")))
+                    objSb.Append(HttpUtility.HtmlEncode("http" & UriUtils.GetUrlExcludingScheme(objContext.Request.Url)))
                 End If
                 objSb.Append("' id='Redirect' >")
 
@@ -72,11 +70,13 @@ Public Class SSLSwitcher
                     objSb.Append(String.Format("<input type='hidden' name='{0}' value = '{1}'>", HttpUtility.HtmlEncode(CStr(strKey)), HttpUtility.HtmlEncode(objContext.Request.Form(CStr(strKey)))))
                 Next
                 objSb.Append("</form>")
+                objSb.Append("<script>document.Redirect.submit();</script>")
                 objSb.Append("</body></html>")
 
                 Dim objBytes() As Char = objSb.ToString.ToCharArray
 
                 objContext.Response.Write(objBytes, 0, objBytes.Length)
+                objContext.Response.End()
 
             Else ' do normal redirect
                 Dim strProtocol As String = IIf(blnRequiresSecure, "https", "http")

@@ -48,8 +48,9 @@ Public Class SSLSwitcherTests
     <Fact>
     Public Sub RepostsPostedFieldsToTheOtherScheme()
         Using response As HttpWebResponse = Send("http://127.0.0.1/shop/Pay.aspx?Step=2", "name=Ann&note=a%26b")
-            Assert.StartsWith("<html><body><form name='Redirect' method='post' action='https://127.0.0.1/shop/pay.aspx?step=2' id='Redirect' >" &
-                "<input type='hidden' name='name' value = 'Ann'><input type='hidden' name='note' value = 'a&amp;b'></form>",
+            Assert.Equal("<html><body><form name='Redirect' method='post' action='https://127.0.0.1/shop/Pay.aspx?Step=2' id='Redirect' >" &
+                "<input type='hidden' name='name' value = 'Ann'><input type='hidden' name='note' value = 'a&amp;b'></form>" &
+                "<script>document.Redirect.submit();</script></body></html>",
                 New IO.StreamReader(response.GetResponseStream).ReadToEnd)
         End Using
     End Sub
