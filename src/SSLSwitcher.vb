@@ -66,8 +66,8 @@ Public Class SSLSwitcher
                 End If
                 objSb.Append("' id='Redirect' >")
 
-                For Each strKey As Object In objContext.Request.Form
-                    objSb.Append(String.Format("<input type='hidden' name='{0}' value = '{1}'>", HttpUtility.HtmlEncode(CStr(strKey)), HttpUtility.HtmlEncode(objContext.Request.Form(CStr(strKey)))))
+                For Each strKey As String In objContext.Request.Form
+                    objSb.Append(String.Format("<input type='hidden' name='{0}' value = '{1}'>", HttpUtility.HtmlEncode(strKey), HttpUtility.HtmlEncode(objContext.Request.Form(strKey))))
                 Next
                 objSb.Append("</form>")
                 objSb.Append("<script>document.Redirect.submit();</script>")
