@@ -73,9 +73,7 @@ Public Class SSLSwitcher
                 objSb.Append("<script>document.Redirect.submit();</script>")
                 objSb.Append("</body></html>")
 
-                Dim objBytes() As Char = objSb.ToString.ToCharArray
-
-                objContext.Response.Write(objBytes, 0, objBytes.Length)
+                objContext.Response.Write(objSb.ToString)
                 objContext.Response.End()
 
             Else ' do normal redirect
