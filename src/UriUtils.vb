@@ -4,7 +4,7 @@ Public Class UriUtils
             Throw New ArgumentNullException("Parameter uri cannot be null.")
         End If
 
-        Dim url As String = uri.AbsoluteUri.ToString
+        Dim url As String = uri.AbsoluteUri
         Dim scheme As String = uri.Scheme
         Return url.Substring(scheme.Length)
     End Function
